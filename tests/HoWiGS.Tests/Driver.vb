@@ -70,6 +70,39 @@ Friend Class Driver
         End While
     End Sub
 
+    ''' <summary>Scans, selects the first port and connects, then waits until the board is ready.</summary>
+    Public Sub Connect()
+        Ctl(Of Button)("btScan").PerformClick()
+        Ctl(Of Button)("btConnect").PerformClick()
+        WaitFor(Function() ConsoleText.Contains("Machine ready."), "the machine to be ready", 15000)
+    End Sub
+
+    Public ReadOnly Property ConsoleText As String
+        Get
+            Return Ctl(Of RichTextBox)("rtbConsole").Text
+        End Get
+    End Property
+
+    Private ReadOnly Property Port As Object
+        Get
+            Return GetType(GcodeStreamer).GetProperty("serialCard", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
+        End Get
+    End Property
+
+    ''' <summary>A field of the controller stand-in behind the form's port.</summary>
+    Public Function Board(Of T)(name As String) As T
+        Dim standIn As Object = Port.GetType().GetField("board", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Port)
+        Return CType(standIn.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(standIn), T)
+    End Function
+
+    ''' <summary>Holds the mouse button down on a control for the given time, pumping messages.</summary>
+    Public Sub Press(name As String, ms As Integer)
+        Dim target As Control = Ctl(Of Control)(name)
+        Raise(target, "OnMouseDown", Mouse())
+        Pump(ms)
+        Raise(target, "OnMouseUp", Mouse())
+    End Sub
+
     ''' <summary>Writes the sample program to a file and opens it through the File menu.</summary>
     Public Sub OpenSample(menuItem As String, Optional gcode As String = SampleGcode)
         FileToOpen = IO.Path.Combine(IO.Path.GetTempPath(), "howigs-test.nc")
@@ -94,6 +127,7 @@ Friend Class Driver
 
     Public Sub Dispose() Implements IDisposable.Dispose
         dialogTimer.Dispose()
+        Port.GetType().GetMethod("Close").Invoke(Port, Nothing)
         If Not Form.IsDisposed Then Form.Close()
         If IO.File.Exists(ConfigPath) Then IO.File.Delete(ConfigPath)
     End Sub
