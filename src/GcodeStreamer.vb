@@ -476,6 +476,7 @@ Public Class GcodeStreamer
         ' DataReceived handler when an 'ok' or 'error' arrives, so with linesToPreload = 2 the
         ' controller holds up to two unacknowledged lines.
         For i As Integer = 1 To linesToPreload
+            If i > 1 Then currentLineIndex += 1
             If isStreaming Then SendNextLine()
         Next
     End Sub

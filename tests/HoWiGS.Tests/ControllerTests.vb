@@ -113,10 +113,11 @@ Public Class ControllerTests
     End Sub
 
     <Fact>
-    Public Sub RunPassesOverALineTheControllerRejects()
+    Public Sub RunSendsEachLineOnceAndPassesOverALineTheControllerRejects()
         Using d As New Driver()
             d.Connect()
-            d.OpenSample("menuOpen", "G21 G90" & vbLf & "M3 S300" & vbLf & "G1 X2 F3000" & vbLf & "G1 Y" & vbLf & "G1 Z4" & vbLf & "M5" & vbLf)
+            ' The controller is in G91 since the connection, so a line sent twice would move twice
+            d.OpenSample("menuOpen", "G1 X2 F3000" & vbLf & "M3 S300" & vbLf & "G1 Y" & vbLf & "G1 Z4" & vbLf & "M5" & vbLf)
             d.Ctl(Of Button)("btRun").PerformClick()
             d.WaitFor(Function() d.ConsoleText.Contains("*** End of job: heater off ***"), "the end of the job")
             Assert.Contains("error:2", d.ConsoleText)
