@@ -135,7 +135,9 @@ Friend Class FluidNCStandIn
         For Each w As Match In words
             Dim value As Double
             If Not Double.TryParse(w.Groups(2).Value, NumberStyles.Float, CultureInfo.InvariantCulture, value) Then Return "error:2"
-            Select Case w.Groups(1).Value & If(w.Groups(1).Value = "G" OrElse w.Groups(1).Value = "M", value.ToString(CultureInfo.InvariantCulture), "")
+            ' G and M words are told apart by their number; the other letters by the letter alone
+            Dim letter As String = w.Groups(1).Value
+            Select Case If(letter = "G" OrElse letter = "M", letter & value.ToString(CultureInfo.InvariantCulture), letter)
                 Case "G0", "G1", "G21", "G94", "M30", "L", "P"
                 Case "G90"
                     lineAbsolute = True
@@ -152,7 +154,7 @@ Friend Class FluidNCStandIn
                 Case "F"
                     lineFeed = value
                 Case "X", "Y", "Z", "A"
-                    axisValues("XYZA".IndexOf(w.Groups(1).Value)) = value
+                    axisValues("XYZA".IndexOf(letter)) = value
                 Case Else
                     Return "error:20"
             End Select

@@ -17,6 +17,14 @@ Public Class ControllerTests
         d.WaitFor(Function() Position(d).Zip({x, y, z, a}, Function(p, e) Math.Abs(p - e)).Max() < 0.001, String.Format("position {0} {1} {2} {3}", x, y, z, a))
     End Sub
 
+    ''' <summary>Connects, runs SlowGcode and waits until the wire moves.</summary>
+    Private Shared Sub StartSlowRun(d As Driver)
+            d.Connect()
+            d.OpenSample("menuOpen", SlowGcode)
+            d.Ctl(Of Button)("btRun").PerformClick()
+            d.WaitFor(Function() Position(d)(0) > 0.5, "the run to move")
+    End Sub
+
     <Fact>
     Public Sub ScanListsThePortAndSelectsTheFirst()
         Using d As New Driver()
@@ -56,8 +64,7 @@ Public Class ControllerTests
     Public Sub StatusReportsGiveTheWorkPositionAndTheWireLine()
         Using d As New Driver()
             d.Connect()
-            d.Ctl(Of TextBox)("txtCommand").Text = "G90 G1 X10 Y4 Z2 A8 F6000_G10 L20 P1 X5"
-            d.Ctl(Of Button)("btSend").PerformClick()
+            d.Send("G90 G1 X10 Y4 Z2 A8 F6000_G10 L20 P1 X5")
             d.WaitFor(Function() d.Ctl(Of TextBox)("txtDroA").Text = "A = 8.00", "the A read-out")
             Assert.Equal({"X = 5.00", "Y = 4.00", "Z = 2.00"}, {d.Ctl(Of TextBox)("txtDroX").Text, d.Ctl(Of TextBox)("txtDroY").Text, d.Ctl(Of TextBox)("txtDroZ").Text})
             Assert.Equal({5.0, 4.0, 2.0, 8.0}, {d.Field(Of Double)("currentMachineX"), d.Field(Of Double)("currentMachineY"), d.Field(Of Double)("currentMachineZ"), d.Field(Of Double)("currentMachineA")})
@@ -68,8 +75,7 @@ Public Class ControllerTests
     Public Sub ConsoleShowsControllerTextButNotBareOk()
         Using d As New Driver()
             d.Connect()
-            d.Ctl(Of TextBox)("txtCommand").Text = "G21_$I"
-            d.Ctl(Of Button)("btSend").PerformClick()
+            d.Send("G21_$I")
             d.WaitFor(Function() d.ConsoleText.Contains("error:3"), "the controller's error")
             Assert.DoesNotContain("ok", d.ConsoleText.Split(ControlChars.Lf).Select(Function(l) l.Trim()))
         End Using
@@ -81,8 +87,7 @@ Public Class ControllerTests
             d.Ctl(Of Button)("btSend").PerformClick()
             Assert.Equal("Connect to the machine first.", d.Messages.Last())
             d.Connect()
-            d.Ctl(Of TextBox)("txtCommand").Text = "G1 X1,5 F6000_G1 Y2" & vbCrLf & "G1 Z3"
-            d.Ctl(Of Button)("btSend").PerformClick()
+            d.Send("G1 X1,5 F6000_G1 Y2" & vbCrLf & "G1 Z3")
             WaitForPosition(d, 1.5, 2, 3, 0)
             Assert.Equal("", d.Ctl(Of TextBox)("txtCommand").Text)
         End Using
@@ -128,10 +133,7 @@ Public Class ControllerTests
     <Fact>
     Public Sub StopShortPressPausesAndResumesARun()
         Using d As New Driver()
-            d.Connect()
-            d.OpenSample("menuOpen", SlowGcode)
-            d.Ctl(Of Button)("btRun").PerformClick()
-            d.WaitFor(Function() Position(d)(0) > 0.5, "the run to move")
+            StartSlowRun(d)
             d.Press("btStop", 20)
             d.Pump(300)
             Dim held As Double = Position(d)(0)
@@ -150,10 +152,7 @@ Public Class ControllerTests
     <Fact>
     Public Sub StopLongPressStopsAtOnceAndShortPressClearsTheAlarm()
         Using d As New Driver()
-            d.Connect()
-            d.OpenSample("menuOpen", SlowGcode)
-            d.Ctl(Of Button)("btRun").PerformClick()
-            d.WaitFor(Function() Position(d)(0) > 0.5, "the run to move")
+            StartSlowRun(d)
             d.Press("btStop", 600)
             d.WaitFor(Function() d.Board(Of Boolean)("alarm"), "the alarm")
             Dim stoppedAt As Double = Position(d)(0)
@@ -221,8 +220,7 @@ Public Class ControllerTests
     Public Sub SetZeroMakesTheCurrentPositionZeroAndClearsTheTrace()
         Using d As New Driver()
             d.Connect()
-            d.Ctl(Of TextBox)("txtCommand").Text = "G1 X3 Y2 F6000"
-            d.Ctl(Of Button)("btSend").PerformClick()
+            d.Send("G1 X3 Y2 F6000")
             WaitForPosition(d, 3, 2, 0, 0)
             GetType(GcodeStreamer).GetField("executedIndex", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(d.Form, 7)
             d.Ctl(Of Button)("btSetZero").PerformClick()
@@ -239,8 +237,7 @@ Public Class ControllerTests
         Using d As New Driver()
             d.Connect()
             d.Ctl(Of TextBox)("txtFeedrate").Text = "6000"
-            d.Ctl(Of TextBox)("txtCommand").Text = "G1 X4 Z2"
-            d.Ctl(Of Button)("btSend").PerformClick()
+            d.Send("G1 X4 Z2")
             WaitForPosition(d, 4, 0, 2, 0)
             d.Ctl(Of Button)("btGotoZero").PerformClick()
             WaitForPosition(d, 0, 0, 0, 0)

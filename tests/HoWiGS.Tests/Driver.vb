@@ -77,6 +77,12 @@ Friend Class Driver
         WaitFor(Function() ConsoleText.Contains("Machine ready."), "the machine to be ready", 15000)
     End Sub
 
+    ''' <summary>Types a command into the command box and presses Send.</summary>
+    Public Sub Send(command As String)
+        Ctl(Of TextBox)("txtCommand").Text = command
+        Ctl(Of Button)("btSend").PerformClick()
+    End Sub
+
     Public ReadOnly Property ConsoleText As String
         Get
             Return Ctl(Of RichTextBox)("rtbConsole").Text

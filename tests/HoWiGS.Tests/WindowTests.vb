@@ -94,7 +94,7 @@ Public Class WindowTests
             Dim path As List(Of GcodeStreamer.GCodeStep) = d.Field(Of List(Of GcodeStreamer.GCodeStep))("calculatedPath")
             Assert.Equal(4, path.Last().CommandIndex)
             Assert.Equal(20.0, path.Max(Function(s) s.RealA))
-            Assert.Contains("G-code loaded.", d.Ctl(Of RichTextBox)("rtbConsole").Text)
+            Assert.Contains("G-code loaded.", d.ConsoleText)
         End Using
     End Sub
 
@@ -106,7 +106,7 @@ Public Class WindowTests
             Dim path As List(Of GcodeStreamer.GCodeStep) = d.Field(Of List(Of GcodeStreamer.GCodeStep))("calculatedPath")
             Assert.Contains(path, Function(s) s.RealX = 11 AndAlso s.RealA = 10 AndAlso s.RealY = 6 AndAlso s.RealZ = 5)
             Assert.Equal("G1 A0 Z0 Y0 X0 F3000", d.Ctl(Of ToolStripMenuItem)("menuSpecialMoves").DropDownItems(0).Tag)
-            Assert.Contains("swapped", d.Ctl(Of RichTextBox)("rtbConsole").Text)
+            Assert.Contains("swapped", d.ConsoleText)
         End Using
     End Sub
 
@@ -175,7 +175,7 @@ Public Class WindowTests
             items(0).PerformClick()
             items(1).PerformClick()
             Assert.Equal("G1 X0 Y0 Z0 A0 F3000_G1 Y30 Z30 F3000", d.Ctl(Of TextBox)("txtCommand").Text)
-            Assert.Contains("[Goto Lift]: G1 Y30 Z30 F3000", d.Ctl(Of RichTextBox)("rtbConsole").Text)
+            Assert.Contains("[Goto Lift]: G1 Y30 Z30 F3000", d.ConsoleText)
         End Using
     End Sub
 
