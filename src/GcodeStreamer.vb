@@ -324,6 +324,7 @@ Public Class GcodeStreamer
         If e.Button = MouseButtons.Left Or e.Button = MouseButtons.Middle Then
             isPanning = True
             lastMousePos = e.Location
+            pic3d.Focus()
         End If
     End Sub
 

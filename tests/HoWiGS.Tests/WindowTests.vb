@@ -119,6 +119,7 @@ Public Class WindowTests
             Assert.Equal(1.1F, d.Field(Of Single)("viewZoom"), 4)
             Dim before As PointF = d.Field(Of PointF)("viewOffset")
             Driver.Raise(pic, "OnMouseDown", Driver.Mouse(10, 10))
+            Assert.True(pic.Focused, "a press on the view must give it the focus, or the wheel never reaches it")
             Driver.Raise(pic, "OnMouseMove", Driver.Mouse(30, 25))
             Driver.Raise(pic, "OnMouseUp", Driver.Mouse(30, 25))
             Assert.Equal(New PointF(before.X + 20, before.Y + 15), d.Field(Of PointF)("viewOffset"))
