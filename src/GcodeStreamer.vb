@@ -1185,8 +1185,8 @@ Public Class GcodeStreamer
         End If
 
         ' --- GCODE POWER INTERCEPTION ---
-        If cleanArgs.Contains("M3") OrElse cleanArgs.Contains("M4") Then
-            ' Extract S value if present (e.g., M3 S380), nothing when M30
+        If Regex.IsMatch(cleanArgs, "M[34](?!\d)") Then
+            ' Extract S value if present (e.g., M3 S380)
             Dim sMatch As Match = Regex.Match(cleanArgs, "S(\d+)")
             ' The heater button follows M3/M4 lines in the program. The S value, when present, is
             ' copied into txtHotWire.
@@ -1280,7 +1280,7 @@ Public Class GcodeStreamer
                                 End While
 
                                 ' 4. LISTEN FOR STREAM HANDSHAKE TOKENS ('ok' or 'error' response words)
-                                If isStreaming Then
+                                While isStreaming
                                     Dim bufUp As String = serialBuffer.ToLower()
                                     Dim idxOk As Integer = bufUp.IndexOf("ok")
                                     Dim idxErr As Integer = bufUp.IndexOf("error")
@@ -1288,7 +1288,7 @@ Public Class GcodeStreamer
                                     Dim targetIndex As Integer = -1
                                     Dim tokenLen As Integer = 0
 
-                                    If idxOk >= 0 Then
+                                    If idxOk >= 0 AndAlso (idxErr < 0 OrElse idxOk < idxErr) Then
                                         targetIndex = idxOk
                                         tokenLen = 2
                                     ElseIf idxErr >= 0 Then
@@ -1299,7 +1299,8 @@ Public Class GcodeStreamer
                                     ' Each 'ok' or 'error' releases exactly one more line, so the
                                     ' number of unacknowledged lines stays at the preload count
                                     ' set in btRun_Click. An 'error' also advances, so a rejected
-                                    ' line is passed over rather than resent.
+                                    ' line is passed over rather than resent. Answers are taken in
+                                    ' order until none is left, as one chunk may hold several.
                                     If targetIndex >= 0 Then
                                         ' Clear the handshake tokens out of the buffer
                                         serialBuffer = serialBuffer.Remove(0, targetIndex + tokenLen)
@@ -1307,17 +1308,19 @@ Public Class GcodeStreamer
                                         ' Dispatch the next line
                                         currentLineIndex += 1
                                         SendNextLine()
+                                    Else
+                                        Exit While
                                     End If
-                                End If
+                                End While
 
                                 ' 5. DISPLAY NORMAL TEXT STREAMS / CONSOLE ALERTS
                                 If serialBuffer.Contains(vbCr) OrElse serialBuffer.Contains(vbLf) Then
                                     ' Everything up to the last line break is shown as one block.
                                     ' Text after it is a partial line and stays buffered.
                                     Dim lastBreakIdx As Integer = serialBuffer.LastIndexOfAny({ControlChars.Cr, ControlChars.Lf})
-                                    Dim cleanText As String = serialBuffer.Substring(0, lastBreakIdx + 1).Trim()
+                                    Dim cleanText As String = Regex.Replace(serialBuffer.Substring(0, lastBreakIdx + 1), "(?im)^ok\r?(\n|$)", "").Trim()
 
-                                    ' Do not dump raw individual 'ok' answers into the console
+                                    ' Do not dump raw individual 'ok' answers into the console, also when a block holds several answers
                                     If cleanText.Length > 0 AndAlso cleanText.ToLower() <> "ok" Then
                                         rtbConsole.AppendText(vbCrLf & cleanText)
                                         rtbConsole.SelectionStart = rtbConsole.TextLength
@@ -1450,7 +1453,9 @@ Public Class GcodeStreamer
             ' Restart status polling timer if it happened to be suspended
             If Not tmrStatus.Enabled Then tmrStatus.Start()
 
-            ' Resume sending G-code lines
+            ' Resume sending G-code lines after the last one sent (an index of 0 was reset for a
+            ' rerun at the end of a job)
+            If currentLineIndex > 0 Then currentLineIndex += 1
             SendNextLine()
         End If
 

@@ -71,10 +71,13 @@ Friend Class FluidNCStandIn
             Dim now As Double = clock.Elapsed.TotalSeconds
             Move(now - last)
             last = now
-            ' A line waits while the planner queue is full, so its "ok" comes when a block is done
+            ' A line waits while the planner queue is full, so its "ok" comes when a block is done.
+            ' The answers of one pass reach the host together, as a port hands over all it has.
+            Dim answers As String = ""
             While pendingLines.Count > 0 AndAlso queue.Count < QueueSize
-                reply(Execute(pendingLines.Dequeue()) & vbCrLf)
+                answers &= Execute(pendingLines.Dequeue()) & vbCrLf
             End While
+            If answers <> "" Then reply(answers)
             Threading.Thread.Sleep(5)
         End While
     End Sub

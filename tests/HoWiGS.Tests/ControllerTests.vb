@@ -6,8 +6,9 @@ Imports HoWiGS
 ''' </summary>
 Public Class ControllerTests
     ''' <summary>More moves than the controller queue holds, so the run is still streaming while it moves.</summary>
-    Private Shared ReadOnly SlowGcode As String = "G21 G90" & vbLf & "M3 S400" & vbLf &
-        String.Join(vbLf, Enumerable.Range(1, 40).Select(Function(i) "G1 X" & i & " F300")) & vbLf & "M5" & vbLf
+    ''' <summary>Relative moves, so a line sent twice shows in the end position.</summary>
+    Private Shared ReadOnly SlowGcode As String = "G21 G91" & vbLf & "M3 S400" & vbLf &
+        String.Join(vbLf, Enumerable.Repeat("G1 X1 F300", 40)) & vbLf & "M5" & vbLf
 
     Private Shared Function Position(d As Driver) As Double()
         Return d.Board(Of Double())("position")
@@ -131,6 +132,16 @@ Public Class ControllerTests
     End Sub
 
     <Fact>
+    Public Sub RunTakesEveryAnswerOfAChunk()
+        Using d As New Driver()
+            ' The preloaded lines are answered in one chunk. Each answer releases a line, so while
+            ' the controller's queue is full the lines in flight wait there.
+            StartSlowRun(d)
+            d.WaitFor(Function() d.Board(Of Queue(Of String))("pendingLines").Count >= 2, "two lines waiting in the controller")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StopShortPressPausesAndResumesARun()
         Using d As New Driver()
             StartSlowRun(d)
@@ -146,6 +157,9 @@ Public Class ControllerTests
             d.WaitFor(Function() Position(d)(0) > held + 0.5, "the run to move on")
             Assert.Equal("Pause/Stop", d.Ctl(Of Button)("btStop").Text)
             Assert.True(d.Field(Of Boolean)("isStreaming"))
+            ' The resume goes on after the last line sent, so each move is made once
+            d.WaitFor(Function() d.ConsoleText.Contains("*** End of job: heater off ***"), "the end of the job", 20000)
+            Assert.Equal(40.0, Position(d)(0))
         End Using
     End Sub
 
