@@ -5,8 +5,10 @@ Imports HoWiGS
 ''' handler with the controller stand-in behind its port.
 ''' </summary>
 Public Class ControllerTests
-    ''' <summary>More moves than the controller queue holds, so the run is still streaming while it moves.</summary>
-    ''' <summary>Relative moves, so a line sent twice shows in the end position.</summary>
+    ''' <summary>
+    ''' More moves than the controller queue holds, so the run is still streaming while it moves.
+    ''' They are relative, so a line sent twice shows in the end position.
+    ''' </summary>
     Private Shared ReadOnly SlowGcode As String = "G21 G91" & vbLf & "M3 S400" & vbLf &
         String.Join(vbLf, Enumerable.Repeat("G1 X1 F300", 40)) & vbLf & "M5" & vbLf
 
