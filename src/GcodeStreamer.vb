@@ -580,7 +580,7 @@ Public Class GcodeStreamer
                 Dim numSteps As Integer = Math.Max(1, CInt(Math.Ceiling(dist / DISCRETIZE_RES)))
 
                 For i As Integer = 1 To numSteps
-                    Dim f As Double = CDbl(i) / CDbl(numSteps)
+                    Dim f As Double = i / numSteps
                     Dim subX As Double = lX + (mX * f)
                     Dim subY As Double = lY + (mY * f)
                     Dim subA As Double = lA + (mA * f)
@@ -637,7 +637,7 @@ Public Class GcodeStreamer
         Dim smallestDist As Double = Double.MaxValue
 
         ' Forward Search Window (up to 10 moves ahead)
-        Dim searchStart As Integer = Math.Max(0, executedIndex - 0)
+        Dim searchStart As Integer = Math.Max(0, executedIndex)
         Dim searchEnd As Integer = Math.Min(calculatedPath.Count - 1, executedIndex + 10)
 
         For i As Integer = searchStart To searchEnd
@@ -755,7 +755,7 @@ Public Class GcodeStreamer
         ' Interpolate color: asymmetric (Red) to symmetric (Blue)
         Dim rVal As Integer = CInt(255 * asymmetry)
         Dim bVal As Integer = CInt(255 * (1.0 - asymmetry))
-        Dim gVal As Integer = CInt(100) ' Mild green accent for readable contrast
+        Dim gVal As Integer = 100 ' Mild green accent for readable contrast
 
         Return Color.FromArgb(40, rVal, gVal, bVal)
     End Function
@@ -801,7 +801,7 @@ Public Class GcodeStreamer
         tmrJog.Stop()
         isContinuous = True
         ' 2. Execute a long move in the requested direction
-        SendJog(currentAxis, (CInt(LONG_CLICK_THRESHOLD) * currentDirection), CInt(feedRate))
+        SendJog(currentAxis, (LONG_CLICK_THRESHOLD * currentDirection), CInt(feedRate))
     End Sub
 
     ''' <summary>
@@ -915,7 +915,7 @@ Public Class GcodeStreamer
                 System.Threading.Thread.Sleep(20)
             End If
         Else
-            SendJog(currentAxis, (jogStep * currentDirection), CInt(CInt(feedRate)))
+            SendJog(currentAxis, (jogStep * currentDirection), CInt(feedRate))
         End If
 
         ' Reset flags
@@ -1348,7 +1348,7 @@ Public Class GcodeStreamer
         ' 1. Measure how long the mouse button was physically pushed down
         Dim downTimeMs As Double = (DateTime.Now - stopClickTime).TotalMilliseconds
 
-        If downTimeMs >= 500 Then
+        If downTimeMs >= LONG_CLICK_THRESHOLD Then
             ' ==========================================
             ' LONG PRESS (Hold for > 0.5s): EMERGENCY KILL
             ' ==========================================
@@ -1918,8 +1918,8 @@ Public Class GcodeStreamer
                     ' The user can disconnect during the delay, so the port is checked again.
                     If serialCard.IsOpen Then
                         ' Set relative mode, millimetres and feed per minute
-                        serialCard.Write(vbLf & "G91" & " G21" & " G94" & vbLf)
-                        rtbConsole.AppendText("G91" & " G21" & " G94" & vbLf)
+                        serialCard.Write(vbLf & "G91 G21 G94" & vbLf)
+                        rtbConsole.AppendText("G91 G21 G94" & vbLf)
 
                         ' switch status polling
                         tmrStatus.Interval = 150
