@@ -531,17 +531,11 @@ Public Class GcodeStreamer
 
             Dim upperLine As String = cleanLine.ToUpper()
 
-            ' 2. Strip comments properly: (remove parentheses)
-            Dim strippedLine As String = Regex.Replace(line, "\(.*?\)", "").Trim()
-
-            ' 3. Skip empty lines or full-line comments starting with ;          
-            If String.IsNullOrWhiteSpace(strippedLine) OrElse strippedLine.StartsWith(";") Then Continue For
-
-            ' 4. Check for absolute/relative mode switching
+            ' 2. Check for absolute/relative mode switching
             If upperLine.Contains("G90") Then isRelative = False
             If upperLine.Contains("G91") Then isRelative = True
 
-            ' 5. Process motion coordinates
+            ' 3. Process motion coordinates
             If upperLine.Contains("X") OrElse upperLine.Contains("Y") OrElse upperLine.Contains("Z") OrElse upperLine.Contains("A") Then
 
                 cmdIdx += 1
@@ -555,7 +549,7 @@ Public Class GcodeStreamer
 
                 Dim absX As Double, absY As Double, absZ As Double, absA As Double
 
-                ' 5. Process motion coordinates and handle ABSOLUTE vs RELATIVE shift
+                ' Handle ABSOLUTE vs RELATIVE shift
                 If isRelative Then
                     absX = lX + gX
                     absY = lY + gY
@@ -785,7 +779,6 @@ Public Class GcodeStreamer
 
             serialCard.Write("?")
 
-            executedIndex = 0
             rtbConsole.AppendText(My.Resources.Resource.softReset & vbCrLf)
             pic3d.Invalidate()
         End If
