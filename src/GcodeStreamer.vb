@@ -635,14 +635,14 @@ Public Class GcodeStreamer
         Dim searchEnd As Integer = Math.Min(calculatedPath.Count - 1, executedIndex + 10)
 
         For i As Integer = searchStart To searchEnd
-            Dim step1 As GCodeStep = calculatedPath(i)
+            Dim pathStep As GCodeStep = calculatedPath(i)
 
             ' Calculate precision Euclidean error to lock onto the exact vertex that equals the current physical point
             Dim dist As Double = Math.Sqrt(
-            (mX - step1.RealX) ^ 2 +
-            (mY - step1.RealY) ^ 2 +
-            (mA - step1.RealA) ^ 2 +
-            (mZ - step1.RealZ) ^ 2
+            (mX - pathStep.RealX) ^ 2 +
+            (mY - pathStep.RealY) ^ 2 +
+            (mA - pathStep.RealA) ^ 2 +
+            (mZ - pathStep.RealZ) ^ 2
         )
 
             If dist < smallestDist Then
@@ -1095,13 +1095,13 @@ Public Class GcodeStreamer
         If Not serialCard.IsOpen Then Return
 
         ' Parse heater value from the text box
-        Dim currentSValue As Integer = 0
-        Integer.TryParse(txtHotWire.Text, currentSValue)
+        Dim heaterValue As Integer = 0
+        Integer.TryParse(txtHotWire.Text, heaterValue)
 
         If Not isHeaterOn Then
             ' Turn heater on
-            serialCard.Write("M3 S" & currentSValue & vbLf)
-            rtbConsole.AppendText("heater on M3 S" & currentSValue & vbLf)
+            serialCard.Write("M3 S" & heaterValue & vbLf)
+            rtbConsole.AppendText("heater on M3 S" & heaterValue & vbLf)
             btHotWire.Text = My.Resources.Resource.StopHeater
             btHotWire.BackColor = Color.Red
             isHeaterOn = True
@@ -1274,9 +1274,9 @@ Public Class GcodeStreamer
 
                                 ' 4. LISTEN FOR STREAM HANDSHAKE TOKENS ('ok' or 'error' response words)
                                 While isStreaming
-                                    Dim bufUp As String = serialBuffer.ToLower()
-                                    Dim idxOk As Integer = bufUp.IndexOf("ok")
-                                    Dim idxErr As Integer = bufUp.IndexOf("error")
+                                    Dim bufLower As String = serialBuffer.ToLower()
+                                    Dim idxOk As Integer = bufLower.IndexOf("ok")
+                                    Dim idxErr As Integer = bufLower.IndexOf("error")
 
                                     Dim targetIndex As Integer = -1
                                     Dim tokenLen As Integer = 0
@@ -1840,9 +1840,9 @@ Public Class GcodeStreamer
         Dim maxY As Single = Single.MinValue
 
         ' Iterate through computed screen-space projection points
-        For Each step1 In calculatedPath
+        For Each pathStep In calculatedPath
             ' We check both outer boundaries of the wire path
-            Dim pointsToCheck() As PointF = {step1.Left, step1.Right}
+            Dim pointsToCheck() As PointF = {pathStep.Left, pathStep.Right}
 
             For Each p In pointsToCheck
                 minX = Math.Min(minX, p.X)
