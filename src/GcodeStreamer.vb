@@ -37,7 +37,7 @@ Public Class GcodeStreamer
     Dim lastMousePos As Point
     Dim isPanning As Boolean = False
 
-    ' --- BETA SPECIFIC VARIABLES ---
+    ' --- Language
     Private language As String
 
     'Config Machine
@@ -1052,7 +1052,7 @@ Public Class GcodeStreamer
     ''' "300.5"), and the next line restores 1500.
     ''' </summary>
     Private Sub btGotoZero_Click(sender As Object, e As EventArgs) Handles btGotoZero.Click
-        ' BETA COMMAND: If idle and connected, move to new stock 0 physically
+        ' If idle and connected, move to new stock 0 physically
         If serialCard.IsOpen = True And isStreaming = False Then
             ' Parse speed directly from the configuration text box with an immediate default fallback
             Dim speed As Integer = 1500
@@ -1166,7 +1166,6 @@ Public Class GcodeStreamer
             Return
         End If
 
-        ' Inside SendNextLine before processing the line
         Dim feedMatch As Match = Regex.Match(cleanArgs, "F([0-9.]+)")
         ' The displayed feed follows the program's F word. Setting txtFeed.Text fires
         ' txtFeed_TextChanged, which returns early while streaming unless feedOverride is set. The
@@ -1654,8 +1653,7 @@ Public Class GcodeStreamer
                 rtbConsole.AppendText(My.Resources.Resource.Loaded_StandardGcode & vbCrLf)
             End If
 
-            ' Call this before PrecomputePath:
-            ' it clears out old menu items and reads fresh from the top of the new file.
+            ' Clears out old menu items and reads fresh from the top of the new file.
             PopulateSpecialMovesMenu(gcodeLines)
 
             ' 1. Read coordinates from G-code header lines
@@ -1664,7 +1662,7 @@ Public Class GcodeStreamer
             ' 2. Pre-compute the absolute screen coordinate layout for the drawing engine
             PrecomputePath()
 
-            executedIndex = 0 ' Keep this! It clears the active cursor.
+            executedIndex = 0 ' Clears the active cursor.
 
             ' Optimize list generation using BeginUpdate and EndUpdate
             lbxGcode.BeginUpdate()
@@ -1680,7 +1678,7 @@ Public Class GcodeStreamer
     End Sub
 
     '
-    ' --- V2 specific: Special Move detection ---
+    ' --- Special Move detection ---
     '
     Private Sub PopulateSpecialMovesMenu(lines As List(Of String))
         ' Clear any existing buttons from the menu
