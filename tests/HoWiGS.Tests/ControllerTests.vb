@@ -22,10 +22,10 @@ Public Class ControllerTests
 
     ''' <summary>Connects, runs SlowGcode and waits until the wire moves.</summary>
     Private Shared Sub StartSlowRun(d As Driver)
-            d.Connect()
-            d.OpenSample("menuOpen", SlowGcode)
-            d.Ctl(Of Button)("btRun").PerformClick()
-            d.WaitFor(Function() Position(d)(0) > 0.5, "the run to move")
+        d.Connect()
+        d.OpenSample("menuOpen", SlowGcode)
+        d.Ctl(Of Button)("btRun").PerformClick()
+        d.WaitFor(Function() Position(d)(0) > 0.5, "the run to move")
     End Sub
 
     <Fact>
