@@ -16,8 +16,10 @@ Public Class ControllerTests
         Return d.Board(Of Double())("position")
     End Function
 
+    ''' <summary>Waits until the board stands at the position with no move left in its queue.</summary>
     Private Shared Sub WaitForPosition(d As Driver, x As Double, y As Double, z As Double, a As Double)
-        d.WaitFor(Function() Position(d).Zip({x, y, z, a}, Function(p, e) Math.Abs(p - e)).Max() < 0.001, String.Format("position {0} {1} {2} {3}", x, y, z, a))
+        d.WaitFor(Function() Position(d).Zip({x, y, z, a}, Function(p, e) Math.Abs(p - e)).Max() < 0.001 AndAlso d.Board(Of ICollection)("queue").Count = 0,
+                  String.Format("position {0} {1} {2} {3}", x, y, z, a))
     End Sub
 
     ''' <summary>Connects, runs SlowGcode and waits until the wire moves.</summary>
